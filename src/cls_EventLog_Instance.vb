@@ -351,7 +351,7 @@ Public Class cls_EventLog_Instance
         End If
 
         'Console bzw. Maschine
-        If System.Environment.UserInteractive Then
+        If cls_EventLog_Watch.bol_UserInteractive Then
             Console.WriteLine(str_internal_err)
         End If
     End Sub
@@ -384,7 +384,7 @@ Public Class cls_EventLog_Instance
             write_Information("Befehl: " & cmd_command)
 
             'Falls der Prozess vom Service aus gestartet werden soll, bitte diese Zeile auskommentieren
-            If System.Environment.UserInteractive = False Then
+            If cls_EventLog_Watch.bol_UserInteractive = False Then
                 ProzessInfo.UseShellExecute = False
             End If
 
@@ -451,7 +451,7 @@ Public Class cls_EventLog_Instance
 
             'Prozess starten
             If bol_do_cmd_local = False Or bol_do_cmd = False Then
-                If System.Environment.UserInteractive Then
+                If cls_EventLog_Watch.bol_UserInteractive Then
                     Console.WriteLine("Nun würde der folgende Befehl ausgeführt:")
                     Console.WriteLine("Programm  : " & cmd_command)
                     Console.WriteLine("Parameter : " & cmd_commandParameters)
@@ -596,7 +596,7 @@ Public Class cls_EventLog_Instance
                      "EventId        : " & myEventLogEntry.InstanceId.ToString & vbCrLf & _
                      "Message        : " & myEventLogEntry.Message & vbCrLf
 
-        If System.Environment.UserInteractive = True Then
+        If cls_EventLog_Watch.bol_UserInteractive = True Then
             Console.WriteLine(str_Description)
             Console.WriteLine(str_info)
         End If

@@ -117,9 +117,9 @@ Partial Public Class cls_EventLog_Watch
 
     Protected Overrides Sub OnStart(ByVal args() As String)
 
-        ' The configuration file is the full executable path plus ".xml", for example
+        ' The configuration file is the program's own file plus ".xml", for example
         ' C:\Tools\evt-Watch.exe.xml.
-        str_mainModule_FileName = Process.GetCurrentProcess.MainModule.FileName & ".xml"
+        str_mainModule_FileName = Reflection.Assembly.GetExecutingAssembly.Location & ".xml"
         'Xml-Configdatei auslesen
         Try
             xDoc.Load(str_mainModule_FileName)
@@ -272,10 +272,10 @@ Partial Public Class cls_EventLog_Watch
 
         If Me.bol_first_start Then
             Me.o_ConfigFile_Watcher = New FileSystemWatcher()
-            ' The path is split at the last backslash into a directory and a file name, so only
-            ' this one file is watched.
-            Me.o_ConfigFile_Watcher.Path = Me.str_mainModule_FileName.Substring(0, Me.str_mainModule_FileName.LastIndexOf("\"))
-            Me.o_ConfigFile_Watcher.Filter = Me.str_mainModule_FileName.Substring(Me.str_mainModule_FileName.LastIndexOf("\") + 1)
+            ' The path is split at the platform's last directory separator into a directory and a
+            ' file name, so only this one file is watched.
+            Me.o_ConfigFile_Watcher.Path = Me.str_mainModule_FileName.Substring(0, Me.str_mainModule_FileName.LastIndexOf(Path.DirectorySeparatorChar))
+            Me.o_ConfigFile_Watcher.Filter = Me.str_mainModule_FileName.Substring(Me.str_mainModule_FileName.LastIndexOf(Path.DirectorySeparatorChar) + 1)
             AddHandler Me.o_ConfigFile_Watcher.Changed, AddressOf Me.OnConfigFile_Changed
             Me.bol_first_start = False
             ' This is the baseline for the 5-second check in OnConfigFile_Changed. It is taken
@@ -355,6 +355,60 @@ Partial Public Class cls_EventLog_Watch
     Dim str_evtLog_Name As String
     Dim on_test_eventLog As Boolean = True
 
+    ''' <summary>
+    ''' Starts one watcher thread for each distinct event log of x_watch_list, in the order of the
+    ''' file. An instance that reports an error stops the start and hands its message back.
+    ''' </summary>
+    Private Function _create_and_start_Thread(ByRef str_err_Message As String) As Boolean
+        Dim str_evtLog_Names As New List(Of String)
+        For Each x_watch_Item As Xml.XmlNode In x_watch_list
+            If Not str_evtLog_Names.Contains(x_watch_Item.Attributes("EventLog").Value) Then
+                str_evtLog_Names.Add(x_watch_Item.Attributes("EventLog").Value)
+            End If
+        Next
+
+        ReDim cur_Thread_list(str_evtLog_Names.Count - 1)
+        ReDim cur_EventLog_Instance_list(str_evtLog_Names.Count - 1)
+
+        For i = 0 To str_evtLog_Names.Count - 1
+            str_evtLog_Name = str_evtLog_Names(i)
+            c_cls_EventLog_Instance = New cls_EventLog_Instance( _
+                                x_Params.SelectNodes("EventLog-List/add[@EventLog = '" & str_evtLog_Name & "' and @source]"), _
+                                str_evtLog_Name, _
+                                str_std_SMTP, _
+                                str_std_Subject, _
+                                str_std_User_Name, _
+                                str_std_User_Pwd, _
+                                str_std_Mail_from, _
+                                str_std_Mail_to, _
+                                str_logPath, _
+                                bol_verbose, _
+                                bol_send_Mail, _
+                                bol_do_cmd, _
+                                bol_noMailInfo, _
+                                bol_olddetect, _
+                                Nothing _
+                                )
+            If c_cls_EventLog_Instance.str_err_Message.Length > 0 Then
+                str_err_Message = c_cls_EventLog_Instance.str_err_Message
+                Return False
+            End If
+
+            cur_Thread = New Thread(AddressOf c_cls_EventLog_Instance.talvito__evtLog_Watch_workingThread)
+            cur_Thread.Start()
+            cur_Thread_list(i) = cur_Thread
+            cur_EventLog_Instance_list(i) = c_cls_EventLog_Instance
+        Next
+
+        Return True
+    End Function
+
+    ' Environment.UserInteractive is always False under Mono. There the process runs as a service
+    ' only when mono-service started it, whose own path then stands first on the command line.
+    Friend Shared ReadOnly bol_UserInteractive As Boolean = If(Type.GetType("Mono.Runtime") Is Nothing, _
+        Environment.UserInteractive, _
+        Path.GetFileName(Environment.GetCommandLineArgs(0)) <> "mono-service.exe")
+
     Private Shared Sub write_Helps(ByVal args As String())
 
         Console.WriteLine("evt-Watch.exe" & ": Kleines Programm zum Überwachen des Ereignisprotokolls")
@@ -388,10 +442,10 @@ Partial Public Class cls_EventLog_Watch
         Dim args As String() = Environment.GetCommandLineArgs
         Dim str_test_args As String = Environment.CommandLine.ToLower
         ' Without an interactive session the process was started by the service control manager
-        ' and runs as a service.
-        If Not Environment.UserInteractive Then
+        ' (under Mono by mono-service) and runs as a service.
+        If Not bol_UserInteractive Then
             ' Laden eines ServiceBase-Objekts. In diesem Fall Ihres eigenen Diensts.
-            ServiceBase.Run(New cls_EventLog_Watch())
+            ServiceBase.Run(New cls_EventLog_Watch(args))
         Else
             ' Keine Services starten, Prozess ist gestartet worden.
             If args.Length < 2 OrElse str_test_args.IndexOf("/?") > -1 OrElse str_test_args.IndexOf("-?") > -1 Then
