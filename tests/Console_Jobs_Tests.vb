@@ -31,9 +31,8 @@ Public Class Console_Jobs_Tests
 
     <Fact>
     Public Sub Watch_runs_the_command_with_the_entry_values()
-        Using o_Folder As New Watch_Folder("")
+        Using o_Folder As New Watch_Folder("<add EventLog=""Application"" source=""app"" send-Mail=""no"" cmd=""/bin/sh"" cmd-param='""args.sh"" ""%SOURCE%"" ""%EVENTID%"" ""%MESSAGE%""' />")
             File.WriteAllText(Path.Combine(o_Folder.str_Dir, "args.sh"), "printf '%s\n' ""$@"" > args.txt")
-            o_Folder.Write_Settings("<add EventLog=""Application"" source=""app"" send-Mail=""no"" cmd=""/bin/sh"" cmd-param='""args.sh"" ""%SOURCE%"" ""%EVENTID%"" ""%MESSAGE%""' />")
             o_Folder.Start_Watch("/i")
             o_Folder.Write_Entry("app", "say ""hi"" to C:\dir\")
 
