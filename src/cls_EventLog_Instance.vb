@@ -816,16 +816,19 @@ Public Class cls_EventLog_Instance
     End Sub
 
     Public Sub talvito__evtLog_Watch_workingThread()
+        'AutoResetEvent starten
+        signal = New AutoResetEvent(False)
+
         'Instanz definieren'
         Try
-            ' If the log is missing or cannot be opened, the thread returns at once and never
-            ' creates the signal.
+            ' If the log is missing or cannot be opened, the thread returns at once and myNewLog
+            ' stays Nothing.
             If EventLog.Exists(str_EventLog_Name) Then
                 myNewLog = New EventLog()
                 myNewLog.Log = str_EventLog_Name
                 myNewLog.EnableRaisingEvents = True
 
-                ' The handler is attached before the signal exists. bol_thread_initialized becomes
+                ' The signal exists before the handler is attached. bol_thread_initialized becomes
                 ' True only after both are set up.
                 AddHandler myNewLog.EntryWritten, AddressOf MyOnEntryWritten
             Else
@@ -841,8 +844,6 @@ Public Class cls_EventLog_Instance
             Exit Sub
         End Try
 
-        'AutoResetEvent starten
-        signal = New AutoResetEvent(False)
         bol_thread_initialized = True
 
         ' The flag is re-checked only after WaitOne returns, that is, after the next entry event.
@@ -854,12 +855,15 @@ Public Class cls_EventLog_Instance
     End Sub
 
     ''' <summary>
-    ''' Clears the run flag and detaches the handler. bol_is_active is not changed here.
+    ''' Clears the run flag, detaches the handler, closes the log and releases the waiting thread.
+    ''' bol_is_active is not changed here. A thread that found no log has nothing to release.
     ''' </summary>
     Public Sub remove_Me()
         on_test_eventLog = False
-        signal = Nothing
+        If myNewLog Is Nothing Then Exit Sub
         RemoveHandler myNewLog.EntryWritten, AddressOf MyOnEntryWritten
+        myNewLog.Dispose()
+        signal.Set()
 
     End Sub
 

@@ -311,14 +311,14 @@ Partial Public Class cls_EventLog_Watch
         ' Pause and Continue only switch the active flag on each instance. The threads keep
         ' running.
         For i As Integer = 0 To Me.cur_EventLog_Instance_list.Length - 1
-            Me.cur_EventLog_Instance_list(i).bol_is_active = True
+            If Me.cur_EventLog_Instance_list(i) IsNot Nothing Then Me.cur_EventLog_Instance_list(i).bol_is_active = True
         Next
 
     End Sub
 
     Protected Overrides Sub OnPause()
         For i As Integer = 0 To Me.cur_EventLog_Instance_list.Length - 1
-            Me.cur_EventLog_Instance_list(i).bol_is_active = False
+            If Me.cur_EventLog_Instance_list(i) IsNot Nothing Then Me.cur_EventLog_Instance_list(i).bol_is_active = False
         Next
 
     End Sub
@@ -342,8 +342,8 @@ Partial Public Class cls_EventLog_Watch
         End If
         Me.on_test_eventLog = False
     End Sub
-    Dim cur_Thread_list As Thread()
-    Dim cur_EventLog_Instance_list As cls_EventLog_Instance()
+    Dim cur_Thread_list As Thread() = {}
+    Dim cur_EventLog_Instance_list As cls_EventLog_Instance() = {}
     Dim cur_Thread As Thread
     Dim c_cls_EventLog_Instance As cls_EventLog_Instance
 

@@ -24,20 +24,28 @@ Public Class Service_Jobs_Tests
             Assert.Empty(o_Folder.Mails)
 
             o_Folder.Run("kill", o_Service.Id.ToString)
-            ' The service's parent is gone, so nothing may reap it: ended counts as a zombie too.
-            Watch_Folder.Wait_For(Function()
-                                      Try
-                                          Return File.ReadAllText("/proc/" & o_Service.Id & "/stat").Split(" "c)(2) = "Z"
-                                      Catch ex As IOException
-                                          Return True
-                                      End Try
-                                  End Function)
+            Watch_Folder.Wait_For(Function() Watch_Folder.Has_Ended(o_Service))
         End Using
     End Sub
 
     <Fact>
-    Public Sub A_changed_settings_file_restarts_the_watch_with_the_new_rules()
-        Using o_Folder As New Watch_Folder("<add EventLog=""Application"" source=""old"" />")
+    Public Sub Service_with_a_settings_mistake_pauses_continues_and_stops()
+        Using o_Folder As New Watch_Folder("<add EventLog=""Application"" source=""app"" />", "std-SMTP=""""")
+            Dim o_Service As Process = o_Folder.Start_Service("")
+            Assert.Contains("das Attribut @std-SMTP", o_Folder.Log("evt-Watch.exe.txt"))
+
+            o_Folder.Run("kill", "-USR1 " & o_Service.Id)
+            o_Folder.Run("kill", "-USR2 " & o_Service.Id)
+            Thread.Sleep(1000)
+            Assert.False(Watch_Folder.Has_Ended(o_Service))
+            o_Folder.Run("kill", o_Service.Id.ToString)
+            Watch_Folder.Wait_For(Function() Watch_Folder.Has_Ended(o_Service))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub A_changed_settings_file_restarts_the_watch_with_the_new_rules_past_a_missing_log()
+        Using o_Folder As New Watch_Folder("<add EventLog=""Application"" source=""old"" /><add EventLog=""NoSuchLog"" source=""old"" />")
             File.SetLastWriteTime(Path.Combine(o_Folder.str_Dir, "evt-Watch.exe.xml"), DateTime.Now.AddMinutes(-1))
             o_Folder.Start_Watch("/i /nomail")
             o_Folder.Write_Entry("old", "old-1")

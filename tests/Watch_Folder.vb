@@ -105,6 +105,18 @@ Public Class Watch_Folder
         Return o_Service
     End Function
 
+    ''' <summary>
+    ''' Whether the process is gone. A service's parent is gone, so nothing may reap it: a zombie
+    ''' counts too.
+    ''' </summary>
+    Public Shared Function Has_Ended(o_Process As Process) As Boolean
+        Try
+            Return File.ReadAllText("/proc/" & o_Process.Id & "/stat").Split(" "c)(2) = "Z"
+        Catch ex As IOException
+            Return True
+        End Try
+    End Function
+
     Public Function Output() As String
         SyncLock sb_Output
             Return sb_Output.ToString
