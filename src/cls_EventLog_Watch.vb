@@ -22,7 +22,7 @@ Partial Public Class cls_EventLog_Watch
         Me.New()
 
         ' These are exact, case-sensitive matches per argument. Main's interactive path instead
-        ' searches the lowercased command line.
+        ' searches the lowercased arguments after the program's path.
         If Array.IndexOf(args, "/nomail") > -1 Then
             bol_send_Mail = False
         End If
@@ -440,7 +440,7 @@ Partial Public Class cls_EventLog_Watch
     <STAThread()> _
     Shared Sub Main()
         Dim args As String() = Environment.GetCommandLineArgs
-        Dim str_test_args As String = Environment.CommandLine.ToLower
+        Dim str_test_args As String = String.Join(" ", args, 1, args.Length - 1).ToLower
         ' Without an interactive session the process was started by the service control manager
         ' (under Mono by mono-service) and runs as a service.
         If Not bol_UserInteractive Then
@@ -455,7 +455,7 @@ Partial Public Class cls_EventLog_Watch
 
                 If str_test_args.IndexOf("/v") > -1 Then o_EventLog_Watch.bol_verbose = True
                 If str_test_args.IndexOf("/nomailinfo") > -1 Then o_EventLog_Watch.bol_noMailInfo = True
-                If str_test_args.IndexOf("/nomail") > -1 Then o_EventLog_Watch.bol_send_Mail = False
+                If str_test_args.Replace("/nomailinfo", "").IndexOf("/nomail") > -1 Then o_EventLog_Watch.bol_send_Mail = False
                 If str_test_args.IndexOf("/nocmd") > -1 Then o_EventLog_Watch.bol_do_cmd = False
                 If str_test_args.IndexOf("/olddetect") > -1 Then o_EventLog_Watch.bol_olddetect = True
 
@@ -476,6 +476,8 @@ Partial Public Class cls_EventLog_Watch
                 Dim o_EventLog_Watch As New cls_EventLog_Watch
                 o_EventLog_Watch.bol_test_Mail = True
                 o_EventLog_Watch.OnStart(New String() {})
+                ' OnStart has named the settings mistake that left the node unset.
+                If o_EventLog_Watch.x_watch_Node Is Nothing Then Return
                 ' The instance is built only so that its send_Mail can be called with the standard
                 ' values from std-Values.
                 Dim o_EventLog_Instance As New cls_EventLog_Instance( _

@@ -17,7 +17,7 @@ Public Class Console_Jobs_Tests
     Public Sub Watch_mails_a_matching_entry_and_a_child_rule_blocks_one()
         Using o_Folder As New Watch_Folder("<add EventLog=""Application"" source=""app"" Subject=""%EVENTLOG% %SOURCE% %EVENTID% %ENTRYTYPE%"">" &
                                            "<add EventId=""7"" /></add>")
-            o_Folder.Start_Watch("/i")
+            o_Folder.Start_Watch("/i /nomailinfo")
             o_Folder.Write_Entry("app", "blocked", i_EventId:=7)
             o_Folder.Write_Entry("app", "disk full")
 
@@ -67,8 +67,15 @@ Public Class Console_Jobs_Tests
     End Sub
 
     <Fact>
-    Public Sub Checkmail_sends_the_test_mail()
-        Using o_Folder As New Watch_Folder(str_app_Rule)
+    Public Sub Checkmail_names_a_settings_mistake_then_sends_the_test_mail()
+        Using o_Folder As New Watch_Folder(str_app_Rule, "std-SMTP=""""")
+            Dim o_Check As Process = o_Folder.Start("mono", "evt-Watch.exe /checkmail")
+            Assert.True(o_Check.WaitForExit(30000))
+            o_Check.WaitForExit()
+            Assert.Equal(0, o_Check.ExitCode)
+            Assert.Contains("das Attribut @std-SMTP", o_Folder.Output)
+
+            o_Folder.Write_Settings(str_app_Rule)
             o_Folder.Run("mono", "evt-Watch.exe /checkmail")
             Watch_Folder.Wait_For(Function() o_Folder.Mails.Length > 0)
             Assert.Contains("Subject: evt-Watch - Testmail", Assert.Single(o_Folder.Mails))

@@ -44,7 +44,8 @@ End Class
 Public Class Watch_Folder
     Implements IDisposable
 
-    Public ReadOnly str_Dir As String = Path.Combine(Path.GetTempPath(), "evt-Watch-" & Guid.NewGuid.ToString("N"))
+    ''' <summary>Its name starts with "i", so its path holds "/i" as a switch does.</summary>
+    Public ReadOnly str_Dir As String = Path.Combine(Path.GetTempPath(), "install-evt-Watch-" & Guid.NewGuid.ToString("N"))
     Public ReadOnly str_Mail_to As String = Path.GetFileName(str_Dir) & "@localhost"
     Private ReadOnly sb_Output As New StringBuilder
     Private ReadOnly o_Process_list As New List(Of Process)
