@@ -105,7 +105,7 @@ Public Class cls_EventLog_Instance
             'Den boolschen Wert auf True setzen
             bol_has_Add_Entries = True
 
-            ' Row 0 holds EntryType, row 1 Category and row 2 User. Each is lowercased and matched
+            ' Row 0 holds EntryType, row 1 Category and row 2 UserName. Each is lowercased and matched
             ' as a quoted substring.
             ReDim str_values_list(2, i_max)
             ReDim l_EventId_list(i_max)
@@ -204,7 +204,7 @@ Public Class cls_EventLog_Instance
                 End If
 
                 'Nutzer ermitteln
-                xmlNode_att = x_nodeItem.SelectSingleNode("@User")
+                xmlNode_att = x_nodeItem.SelectSingleNode("@UserName")
                 If xmlNode_att IsNot Nothing Then
                     str_values_list(2, i_ij) &= xmlNode_att.Value.ToLower
                 End If
@@ -414,11 +414,9 @@ Public Class cls_EventLog_Instance
                 If cmd_commandParameters IsNot Nothing AndAlso cmd_commandParameters.Length > 0 Then
                     ' Text values go through escape_Argument. %EVENTID%, %ENTRYTYPE% and
                     ' %CATEGORYID% are numbers or enum names and need no escaping. %DATE% is the
-                    ' first ten characters of the current-culture date string: "31.12.1999
-                    ' 00:00:00" gives "31.12.1999". A culture whose date string is shorter than
-                    ' ten characters throws here, and the Catch below logs it.
+                    ' current culture's short date, such as "31.12.1999".
                     cmd_commandParameters = cmd_commandParameters.Replace("%MACHINENAME%", escape_Argument(myEventLogEntry.MachineName)) _
-                                                                 .Replace("%DATE%", escape_Argument(myEventLogEntry.TimeGenerated.Date.ToString.Substring(0, 10))) _
+                                                                 .Replace("%DATE%", escape_Argument(myEventLogEntry.TimeGenerated.ToShortDateString)) _
                                                                  .Replace("%TIME%", escape_Argument(myEventLogEntry.TimeGenerated.TimeOfDay.ToString)) _
                                                                  .Replace("%EVENTLOG%", escape_Argument(str_EventLog_Name)) _
                                                                  .Replace("%SOURCE%", escape_Argument(myEventLogEntry.Source)) _
@@ -469,6 +467,7 @@ Public Class cls_EventLog_Instance
                     show_Information("Fehler: " & ex.Message, myEventLogEntry, 0, False)
                 End Try
             End If
+            ProgramAufrufen.Dispose()
         End If
 
         'Hinweis: Achtung, dieses IF-Statement muss genau so hier bleiben, um auch später die Mail optional abzusetzen! Wenn Sie die Mailerstellung-Anteil hier ins IF-Konstrukt packen, klappt das alles nicht.
@@ -492,7 +491,7 @@ Public Class cls_EventLog_Instance
                         ' Otherwise they are replaced by empty text. Any exception here falls back
                         ' to the fixed subject below.
                         .Subject = str_Subject.Replace("%MACHINENAME%", myEventLogEntry.MachineName) _
-                                               .Replace("%DATE%", myEventLogEntry.TimeGenerated.Date.ToString.Substring(0, 10)) _
+                                               .Replace("%DATE%", myEventLogEntry.TimeGenerated.ToShortDateString) _
                                                .Replace("%TIME%", myEventLogEntry.TimeGenerated.TimeOfDay.ToString) _
                                                .Replace("%EVENTLOG%", str_EventLog_Name) _
                                                .Replace("%SOURCE%", myEventLogEntry.Source) _
@@ -537,6 +536,7 @@ Public Class cls_EventLog_Instance
                 End If
 
                 mySmtpClient.Send(myMail)
+                mySmtpClient.Dispose()
                 ' The success message is printed only for the test mail.
                 If myEventLogEntry Is Nothing Then
                     Console.WriteLine("Die Testmail konnte erfolgreich an den SMTP-Server weitergeleitet worden." & vbCrLf & _
@@ -549,6 +549,7 @@ Public Class cls_EventLog_Instance
 
 
             End Try
+            myMail.Dispose()
         End If
 
 

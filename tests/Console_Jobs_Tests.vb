@@ -14,8 +14,8 @@ Public Class Console_Jobs_Tests
     End Sub
 
     <Fact>
-    Public Sub Watch_mails_a_matching_entry_and_a_child_rule_blocks_one()
-        Using o_Folder As New Watch_Folder("<add EventLog=""Application"" source=""app"" Subject=""%EVENTLOG% %SOURCE% %EVENTID% %ENTRYTYPE%"">" &
+    Public Sub Watch_with_nomailinfo_mails_a_matching_entry_and_a_child_rule_blocks_one()
+        Using o_Folder As New Watch_Folder("<add EventLog=""Application"" source=""app"" User=""smtp-user"" Subject=""%EVENTLOG% %SOURCE% %EVENTID% %ENTRYTYPE%"">" &
                                            "<add EventId=""7"" /></add>")
             o_Folder.Start_Watch("/i /nomailinfo")
             o_Folder.Write_Entry("app", "blocked", i_EventId:=7)
@@ -31,14 +31,14 @@ Public Class Console_Jobs_Tests
 
     <Fact>
     Public Sub Watch_runs_the_command_with_the_entry_values()
-        Using o_Folder As New Watch_Folder("<add EventLog=""Application"" source=""app"" send-Mail=""no"" cmd=""/bin/sh"" cmd-param='""args.sh"" ""%SOURCE%"" ""%EVENTID%"" ""%MESSAGE%""' />")
+        Using o_Folder As New Watch_Folder("<add EventLog=""Application"" source=""app"" send-Mail=""no"" cmd=""/bin/sh"" cmd-param='""args.sh"" ""%SOURCE%"" ""%EVENTID%"" ""%DATE%"" ""%MESSAGE%""' />")
             File.WriteAllText(Path.Combine(o_Folder.str_Dir, "args.sh"), "printf '%s\n' ""$@"" > args.txt")
             o_Folder.Start_Watch("/i")
             o_Folder.Write_Entry("app", "say ""hi"" to C:\dir\")
 
             Watch_Folder.Wait_For(Function() o_Folder.Log("args.txt").Length > 0)
             Threading.Thread.Sleep(500)
-            Assert.Equal("app" & vbLf & "100" & vbLf & "say ""hi"" to C:\dir\" & vbLf, o_Folder.Log("args.txt"))
+            Assert.Equal("app" & vbLf & "100" & vbLf & DateTime.Now.ToString("d", New Globalization.CultureInfo("fr-BE")) & vbLf & "say ""hi"" to C:\dir\" & vbLf, o_Folder.Log("args.txt"))
         End Using
     End Sub
 

@@ -69,6 +69,8 @@ Public Class Watch_Folder
     Public Function Start(str_FileName As String, str_Args As String) As Process
         Dim o_Info As New ProcessStartInfo(str_FileName, str_Args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = str_Dir}
         o_Info.EnvironmentVariables("MONO_IOMAP") = "all"
+        ' A culture whose short date is not ten characters long: 15-12-26.
+        o_Info.EnvironmentVariables("LC_ALL") = "fr_BE.UTF-8"
         Dim o_Process As Process = Process.Start(o_Info)
         AddHandler o_Process.OutputDataReceived, Sub(sender, e)
                                                      SyncLock sb_Output
