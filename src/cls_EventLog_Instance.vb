@@ -258,17 +258,17 @@ Public Class cls_EventLog_Instance
                 ' constructor.
                 If xmlNode_att IsNot Nothing AndAlso xmlNode_att.Value.Length > 0 Then
                     Dim temp_array() As String = xmlNode_att.Value.Split(",")
-                    Dim tempArrayEIS(temp_array.Length - 1, 1) As Long
+                    Dim temp_EventId_Ranges(temp_array.Length - 1, 1) As Long
 
                     For i As Integer = 0 To temp_array.Length - 1
                         Dim tempVal As String = temp_array(i).Trim
-                        Dim tempArray() As String = tempVal.Split(" ")
+                        Dim temp_from_to() As String = tempVal.Split(" ")
                         Try
-                            tempArrayEIS(i, 0) = Convert.ToInt64(tempArray(0))
-                            If tempArray.Length = 2 Then
-                                tempArrayEIS(i, 1) = Convert.ToInt64(tempArray(1))
+                            temp_EventId_Ranges(i, 0) = Convert.ToInt64(temp_from_to(0))
+                            If temp_from_to.Length = 2 Then
+                                temp_EventId_Ranges(i, 1) = Convert.ToInt64(temp_from_to(1))
                             Else
-                                tempArrayEIS(i, 1) = Convert.ToInt64(tempArray(0))
+                                temp_EventId_Ranges(i, 1) = Convert.ToInt64(temp_from_to(0))
                             End If
                         Catch ex As Exception
                             ' Exit Sub here leaves the remaining rule nodes unread and
@@ -278,7 +278,7 @@ Public Class cls_EventLog_Instance
                             Exit Sub
                         End Try
                     Next
-                    l_EventId_list(i_ij) = tempArrayEIS
+                    l_EventId_list(i_ij) = temp_EventId_Ranges
                 End If
 
                 'CategoryId ermitteln und in Array speichern. Struktur: (n,0) = von, (n, 1) = bis, bei (n,0)==(n,1) keine Bereichsfreigabe, sondern genau der Wert ist gemeint 
@@ -287,17 +287,17 @@ Public Class cls_EventLog_Instance
                 ' a parse error.
                 If xmlNode_att IsNot Nothing AndAlso xmlNode_att.Value.Length > 0 Then
                     Dim temp_array() As String = xmlNode_att.Value.Split(",")
-                    Dim tempArrayEIS(temp_array.Length - 1, 1) As Integer
+                    Dim temp_CategoryId_Ranges(temp_array.Length - 1, 1) As Integer
 
                     For i As Integer = 0 To temp_array.Length - 1
                         Dim tempVal As String = temp_array(i).Trim
-                        Dim tempArray() As String = tempVal.Split(" ")
+                        Dim temp_from_to() As String = tempVal.Split(" ")
                         Try
-                            tempArrayEIS(i, 0) = Convert.ToInt32(tempArray(0))
-                            If tempArray.Length = 2 Then
-                                tempArrayEIS(i, 1) = Convert.ToInt32(tempArray(1))
+                            temp_CategoryId_Ranges(i, 0) = Convert.ToInt32(temp_from_to(0))
+                            If temp_from_to.Length = 2 Then
+                                temp_CategoryId_Ranges(i, 1) = Convert.ToInt32(temp_from_to(1))
                             Else
-                                tempArrayEIS(i, 1) = Convert.ToInt32(tempArray(0))
+                                temp_CategoryId_Ranges(i, 1) = Convert.ToInt32(temp_from_to(0))
                             End If
                         Catch ex As Exception
                             str_err_Message = "Fehler beim Versuch, den Ausdruck '" & xmlNode_att.OuterXml & "' in eine Liste von Category-Nummern zu transformieren"
@@ -305,7 +305,7 @@ Public Class cls_EventLog_Instance
                         End Try
 
                     Next
-                    i_CategoryId_list(i_ij) = tempArrayEIS
+                    i_CategoryId_list(i_ij) = temp_CategoryId_Ranges
                 End If
 
                 'Kindelemente ablegen
@@ -629,7 +629,7 @@ Public Class cls_EventLog_Instance
 
                     'User
                     If str_values_list(2, ij).Length = 0 OrElse (myEventLogEntry.UserName IsNot Nothing AndAlso str_values_list(2, ij).IndexOf("'" & myEventLogEntry.UserName.ToString.ToLower & "'") > -1) Then
-                        Dim b As Boolean = True
+                        Dim bol_valide As Boolean = True
 
                         'EventId
                         If l_EventId_list(ij) IsNot Nothing Then
@@ -639,10 +639,10 @@ Public Class cls_EventLog_Instance
                             ' are inclusive.
                             temp_EventId = myEventLogEntry.InstanceId
 
-                            b = False
+                            bol_valide = False
                             For m As Integer = 0 To temp_EventIds.GetLength(0) - 1
                                 If temp_EventIds(m, 0) <= temp_EventId AndAlso temp_EventId <= temp_EventIds(m, 1) Then
-                                    b = True
+                                    bol_valide = True
                                     Exit For
                                 End If
                             Next
@@ -650,19 +650,19 @@ Public Class cls_EventLog_Instance
                         End If
 
                         'außerdem muss auch mit der EventId noch passen. Wenn wir (den boolschen wert kameraden) zustimmen, ab ans Werk...
-                        If b Then
-                            b = True
+                        If bol_valide Then
+                            bol_valide = True
 
                             'CategoryId
                             If i_CategoryId_list(ij) IsNot Nothing Then
-                                Dim temp_EventId As Integer
-                                Dim temp_EventIds(,) As Integer = CType(i_CategoryId_list(ij), Integer(,))
-                                temp_EventId = myEventLogEntry.CategoryNumber
+                                Dim temp_CategoryId As Integer
+                                Dim temp_CategoryIds(,) As Integer = CType(i_CategoryId_list(ij), Integer(,))
+                                temp_CategoryId = myEventLogEntry.CategoryNumber
 
-                                b = False
-                                For m As Integer = 0 To temp_EventIds.GetLength(0) - 1
-                                    If temp_EventIds(m, 0) <= temp_EventId AndAlso temp_EventId <= temp_EventIds(m, 1) Then
-                                        b = True
+                                bol_valide = False
+                                For m As Integer = 0 To temp_CategoryIds.GetLength(0) - 1
+                                    If temp_CategoryIds(m, 0) <= temp_CategoryId AndAlso temp_CategoryId <= temp_CategoryIds(m, 1) Then
+                                        bol_valide = True
                                         Exit For
                                     End If
                                 Next
@@ -670,7 +670,7 @@ Public Class cls_EventLog_Instance
                             End If
 
                             'außerdem muss auch mit der CategoryId noch passen. Wenn wir (den boolschen wert kameraden) zustimmen, ab ans Werk...
-                            If b Then
+                            If bol_valide Then
 
                                 'und als letztes noch überprüfen, ob der reguläre Ausdruck zutrifft...
                                 If regEx_list(ij) Is Nothing OrElse regEx_list(ij).IsMatch(myEventLogEntry.Message) Then
@@ -697,8 +697,8 @@ Public Class cls_EventLog_Instance
         Dim myCurrentEvent As EventLogEntry = Nothing
         Dim i_ij As Integer
 
-        'Den Level2-Start initialisieren
-        Dim bol_start_Level_2Log As Boolean = False
+        'Die Blockierung durch ein Kindelement initialisieren
+        Dim bol_blocked_by_Child As Boolean = False
 
         'Zunächst: Eintritt in diese Routine? Dann Go for next entry!
         signal.Set()                            'Signal an den nächsten Eintrag
@@ -755,7 +755,7 @@ Public Class cls_EventLog_Instance
                 ' A blocked rule lets later rules still be tried.
                 For i As Integer = 0 To str_source_list.Length - 1
 
-                    bol_start_Level_2Log = False
+                    bol_blocked_by_Child = False
 
                     'Abgleich, ob wir das Ereignis behandeln sollen
                     If is_valide_Entry(myCurrentEvent, i_ij) = True Then
@@ -774,7 +774,7 @@ Public Class cls_EventLog_Instance
                                             Console.WriteLine("Blockieren der Verarbeitung durch Childposition " & (j + 1).ToString)
                                         End If
                                         'Blockierindikator auf true setzen
-                                        bol_start_Level_2Log = True
+                                        bol_blocked_by_Child = True
                                         Exit For
                                     End If
                                 Next
@@ -784,7 +784,7 @@ Public Class cls_EventLog_Instance
                         End Try
 
                         'Im Bedarfsfall abhandeln
-                        If bol_start_Level_2Log = False Then
+                        If bol_blocked_by_Child = False Then
                             send_Mail(myCurrentEvent, _
                                       str_SMTP_list(i_ij), _
                                       str_Subject_list(i_ij), _
