@@ -695,7 +695,6 @@ Public Class cls_EventLog_Instance
         'Und erstelle die Hauptschleife, die das weitere macht
         Dim myEventLog As EventLog
         Dim myCurrentEvent As EventLogEntry = Nothing
-        Dim i_ij As Integer
 
         'Die Blockierung durch ein Kindelement initialisieren
         Dim bol_blocked_by_Child As Boolean = False
@@ -749,27 +748,26 @@ Public Class cls_EventLog_Instance
                     show_Information("Analyse der folgenden Ereignisdaten", myCurrentEvent, 0, True)
                 End If
 
-                i_ij = 0
-                ' Rules are tried in configuration order, and i_ij always equals i. The first rule
-                ' that matches and is not blocked by a child handles the entry and ends the loop.
-                ' A blocked rule lets later rules still be tried.
+                ' Rules are tried in configuration order. The first rule that matches and is not
+                ' blocked by a child handles the entry and ends the loop. A blocked rule lets later
+                ' rules still be tried.
                 For i As Integer = 0 To str_source_list.Length - 1
 
                     bol_blocked_by_Child = False
 
                     'Abgleich, ob wir das Ereignis behandeln sollen
-                    If is_valide_Entry(myCurrentEvent, i_ij) = True Then
+                    If is_valide_Entry(myCurrentEvent, i) = True Then
                         If bol_verbose = True Then
-                            Console.WriteLine(str_EventLog_Name & ", Position " & (i_ij + 1).ToString & " erlaubt die Verarbeitung.")
+                            Console.WriteLine(str_EventLog_Name & ", Position " & (i + 1).ToString & " erlaubt die Verarbeitung.")
                         End If
                         'Lediglich, wenn die Verarbeitung der Kindexpression zulässt, unterbinden
                         Try
                             'Wenn kein Kind existiert, wird die Variable auf Nothing gesetzt. Ansonstn ist sie initialisiert
-                            If cEI_children_list(i_ij) IsNot Nothing Then
+                            If cEI_children_list(i) IsNot Nothing Then
 
                                 'Durchliefen der Kindelement durchgehen
-                                For j As Integer = 0 To cEI_children_list(i_ij).str_source_list.Length - 1
-                                    If cEI_children_list(i_ij).is_valide_Entry(myCurrentEvent, j) = True Then
+                                For j As Integer = 0 To cEI_children_list(i).str_source_list.Length - 1
+                                    If cEI_children_list(i).is_valide_Entry(myCurrentEvent, j) = True Then
                                         If bol_verbose = True Then
                                             Console.WriteLine("Blockieren der Verarbeitung durch Childposition " & (j + 1).ToString)
                                         End If
@@ -786,24 +784,22 @@ Public Class cls_EventLog_Instance
                         'Im Bedarfsfall abhandeln
                         If bol_blocked_by_Child = False Then
                             send_Mail(myCurrentEvent, _
-                                      str_SMTP_list(i_ij), _
-                                      str_Subject_list(i_ij), _
-                                      str_User_Name_list(i_ij), _
-                                      str_User_Pwd_list(i_ij), _
-                                      str_mail_from_list(i_ij), _
-                                      str_mail_to_list(i_ij), _
-                                      bol_send_Mail_list(i_ij), _
-                                      str_cmd_command_list(i_ij, 0), _
-                                      str_cmd_command_list(i_ij, 1), _
-                                      bol_do_cmd_list(i_ij))
+                                      str_SMTP_list(i), _
+                                      str_Subject_list(i), _
+                                      str_User_Name_list(i), _
+                                      str_User_Pwd_list(i), _
+                                      str_mail_from_list(i), _
+                                      str_mail_to_list(i), _
+                                      bol_send_Mail_list(i), _
+                                      str_cmd_command_list(i, 0), _
+                                      str_cmd_command_list(i, 1), _
+                                      bol_do_cmd_list(i))
 
                             'Keine weitere Abhandlung durchführen für dieses Ereignisprotokoll!
                             Exit For
                         End If
 
                     End If
-
-                    i_ij += 1
                 Next
 
             End If
