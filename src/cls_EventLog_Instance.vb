@@ -83,7 +83,6 @@ Public Class cls_EventLog_Instance
         str_EventLog_Name = _str_EventLog_Name  'Der Name des Eventlogs
 
         'Dateiname setzen
-        Dim str_logPath As String = _str_logPath
         ' The path is concatenated as is, so it needs a trailing separator. "C:\logs\" with log
         ' Application gives C:\logs\Application.txt.
         str_FileName = _str_logPath & str_EventLog_Name & ".txt"
@@ -319,7 +318,7 @@ Public Class cls_EventLog_Instance
                                                                               str_std_SMTP, str_std_Subject, _
                                                                               str_std_User_Name, str_std_User_Pwd, _
                                                                               str_std_Mail_from, str_std_Mail_to, _
-                                                                              str_logPath, bol_verbose, False, bol_do_cmd, _
+                                                                              _str_logPath, bol_verbose, False, bol_do_cmd, _
                                                                               bol_noMailInfo, bol_olddetect, str_source_list(i_ij))
 
                 End If
@@ -531,8 +530,7 @@ Public Class cls_EventLog_Instance
 
                 'Benutzer innerhalb des SMTP-Servers existent?
                 If str_User_Name IsNot Nothing AndAlso str_User_Pwd IsNot Nothing Then
-                    Dim myNetCred As New System.Net.NetworkCredential(str_User_Name, str_User_Pwd)
-                    mySmtpClient.Credentials = myNetCred
+                    mySmtpClient.Credentials = New System.Net.NetworkCredential(str_User_Name, str_User_Pwd)
                 End If
 
                 mySmtpClient.Send(myMail)
@@ -625,10 +623,10 @@ Public Class cls_EventLog_Instance
             If str_values_list(0, ij).Length = 0 OrElse str_values_list(0, ij).IndexOf("'" & myEventLogEntry.EntryType.ToString.ToLower & "'") > -1 Then
 
                 'Category
-                If str_values_list(1, ij).Length = 0 OrElse myEventLogEntry.Category Is Nothing OrElse str_values_list(1, ij).IndexOf("'" & myEventLogEntry.Category.ToString.ToLower & "'") > -1 Then
+                If str_values_list(1, ij).Length = 0 OrElse myEventLogEntry.Category Is Nothing OrElse str_values_list(1, ij).IndexOf("'" & myEventLogEntry.Category.ToLower & "'") > -1 Then
 
                     'User
-                    If str_values_list(2, ij).Length = 0 OrElse (myEventLogEntry.UserName IsNot Nothing AndAlso str_values_list(2, ij).IndexOf("'" & myEventLogEntry.UserName.ToString.ToLower & "'") > -1) Then
+                    If str_values_list(2, ij).Length = 0 OrElse (myEventLogEntry.UserName IsNot Nothing AndAlso str_values_list(2, ij).IndexOf("'" & myEventLogEntry.UserName.ToLower & "'") > -1) Then
                         Dim bol_valide As Boolean = True
 
                         'EventId
@@ -651,7 +649,6 @@ Public Class cls_EventLog_Instance
 
                         'außerdem muss auch mit der EventId noch passen. Wenn wir (den boolschen wert kameraden) zustimmen, ab ans Werk...
                         If bol_valide Then
-                            bol_valide = True
 
                             'CategoryId
                             If i_CategoryId_list(ij) IsNot Nothing Then
