@@ -432,7 +432,7 @@ Public Class cls_EventLog_Instance
                         ' stays literal. CRLF is replaced before lone CR and LF, so a Windows line
                         ' break becomes one literal \n rather than two. This keeps the whole
                         ' message in a single argument on one line.
-                        cmd_commandParameters = cmd_commandParameters.Replace("%MESSAGE%", escape_Argument(myEventLogEntry.Message.Replace(Convert.ToChar(13) & Convert.ToChar(10), "\n").Replace(Convert.ToChar(13), "\n").Replace(Convert.ToChar(10), "\n")))
+                        cmd_commandParameters = cmd_commandParameters.Replace("%MESSAGE%", escape_Argument(myEventLogEntry.Message.Replace(vbCrLf, "\n").Replace(vbCr, "\n").Replace(vbLf, "\n")))
                     End If
 
                     ProzessInfo.Arguments = cmd_commandParameters

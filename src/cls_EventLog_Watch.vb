@@ -133,7 +133,7 @@ Partial Public Class cls_EventLog_Watch
         x_Node = xDoc.DocumentElement.SelectSingleNode("/www.sql-und-xml.de/evt-Watch/@log-path")
 
         If x_Node Is Nothing OrElse x_Node.InnerText.Length = 0 Then
-            ' With no usable log-path, the trailing "xml" is cut and "txt" is added at 139.
+            ' With no usable log-path, the trailing "xml" is cut and "txt" is added below.
             ' Example: C:\Tools\evt-Watch.exe.xml becomes C:\Tools\evt-Watch.exe.txt.
             str_logPath = str_mainModule_FileName.Remove(str_mainModule_FileName.Length - 3, 3)
         Else
@@ -411,7 +411,7 @@ Partial Public Class cls_EventLog_Watch
 
     Private Shared Sub write_Helps(ByVal args As String())
 
-        Console.WriteLine("evt-Watch.exe" & ": Kleines Programm zum Überwachen des Ereignisprotokolls")
+        Console.WriteLine("evt-Watch.exe: Kleines Programm zum Überwachen des Ereignisprotokolls")
         Console.WriteLine("Versendet Mails und / oder führt Programme aus")
         Console.WriteLine(" ")
         Console.WriteLine("Verwendung: ")
